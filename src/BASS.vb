@@ -1,3 +1,6 @@
+' The native wrappers sit in a namespace of their own, so that the names bass and vlc in the
+' program's code reach Utilidades' instances and not these classes.
+Namespace Nativos
 Public Class BASS
 #Region "DLL Imports"
     Const BASSVERSION As Integer = &H204 'current version defined by BASS
@@ -163,3 +166,4 @@ Public Class BASS
     End Sub
 
 End Class
+End Namespace

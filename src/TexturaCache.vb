@@ -75,3 +75,10 @@ Public Class TexturaCache
         Return Nothing
     End Function
 End Class
+
+''' <summary>
+''' Gives TexturaCache the picture for one row; called on its worker thread.
+''' </summary>
+Public Interface PreviewProvider
+    Function GetPreview(ByVal index As Integer) As System.Drawing.Image
+End Interface
