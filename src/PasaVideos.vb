@@ -62,7 +62,8 @@ Public Class PasaVideos
         pantallacompleta.Paso()
 
         ' play_timeout counts Animar calls without playback: 4000 at first, 500 once playback has
-        ' been seen. At zero it sends kDown through Entrada and rearms at 4000.
+        ' been seen. At zero it sends kRight through Entrada, moving to the next clip, and rearms at
+        ' 4000.
         If vlc.isPlaying = True Then
             play_timeout = 500
         Else
@@ -70,7 +71,7 @@ Public Class PasaVideos
                 play_timeout -= 1
             Else
                 play_timeout = 4000
-                Entrada(kEntradas.kDown)
+                Entrada(kEntradas.kRight)
             End If
         End If
 
