@@ -48,6 +48,7 @@ Public Class PlaylistFileM3U
                 End If
             End If
         Next
+        Return True
     End Function
 
     ''' <summary>
@@ -79,6 +80,7 @@ Public Class PlaylistFileM3U
             tempfile &= arch.Item(x) & Chr(13) & Chr(10)
         Next
         My.Computer.FileSystem.WriteAllText(filename, tempfile, False)
+        Return True
     End Function
 
     Public Overrides ReadOnly Property Count() As Integer
@@ -133,6 +135,7 @@ Public Class PlaylistFilePLS
                 file.Add(this_line(1).Trim())
             End If
         Next
+        Return True
     End Function
 
     Public Overrides Sub Move(ByVal source As Integer, ByVal destination As Integer)
@@ -155,6 +158,7 @@ Public Class PlaylistFilePLS
         Next
         tempfile &= Chr(13) & Chr(10) & "Version=2" & Chr(13) & Chr(10)
         My.Computer.FileSystem.WriteAllText(filename, tempfile, False)
+        Return True
     End Function
 
     Public Overrides ReadOnly Property Count() As Integer
