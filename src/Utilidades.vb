@@ -3,6 +3,8 @@ Imports GRV11
 Module Utilidades
     Public Const iconos_musica = "musique.png"
     Public Const iconos_peliculas = "movie.png"
+    Public Const iconos_fotos = "fotos.png"
+    Public Const iconos_videoclips = "videoclips.png"
     Public Const MAX_TEXTURE_SIZE = 1024
 
     Public carpetas_musica As String = Nothing

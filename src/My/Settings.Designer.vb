@@ -43,6 +43,51 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+        
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("Musica")>  _
+        Public ReadOnly Property Musica() As String
+            Get
+                Return CType(Me("Musica"),String)
+            End Get
+        End Property
+        
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("Fotos")>  _
+        Public ReadOnly Property Fotos() As String
+            Get
+                Return CType(Me("Fotos"),String)
+            End Get
+        End Property
+        
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("Videoclips")>  _
+        Public ReadOnly Property Videoclips() As String
+            Get
+                Return CType(Me("Videoclips"),String)
+            End Get
+        End Property
+        
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("Peliculas")>  _
+        Public ReadOnly Property Peliculas() As String
+            Get
+                Return CType(Me("Peliculas"),String)
+            End Get
+        End Property
+        
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("Espanol")>  _
+        Public ReadOnly Property Idioma() As String
+            Get
+                Return CType(Me("Idioma"),String)
+            End Get
+        End Property
     End Class
 End Namespace
 

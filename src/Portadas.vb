@@ -1,0 +1,18 @@
+''' <summary>
+''' Gives a list the picture of each row from a path per row: an album's folder.jpg or a folder's
+''' first photo. A path with no file behind it gives the music icon.
+''' </summary>
+Public Class Portadas
+    Implements PreviewProvider
+
+    Private archivos As List(Of String)
+
+    Public Sub New(ByVal archivos As List(Of String))
+        Me.archivos = archivos
+    End Sub
+
+    Public Function GetPreview(ByVal index As Integer) As System.Drawing.Image Implements PreviewProvider.GetPreview
+        If System.IO.File.Exists(archivos(index)) Then Return New System.Drawing.Bitmap(archivos(index))
+        Return New System.Drawing.Bitmap(iconos_musica)
+    End Function
+End Class
