@@ -50,6 +50,9 @@ Public Class VLC
     Private Shared Function libvlc_media_player_is_playing(ByVal player As IntPtr) As Integer
     End Function
     <System.Runtime.InteropServices.DllImport("libvlc")> _
+    Private Shared Function libvlc_video_get_size(ByVal player As IntPtr, ByVal num As Integer, ByRef width As Integer, ByRef height As Integer) As Integer
+    End Function
+    <System.Runtime.InteropServices.DllImport("libvlc")> _
     Private Shared Sub libvlc_video_set_callbacks(ByVal player As IntPtr, ByVal lock As LockCallback, ByVal unlock As UnlockCallback, ByVal display As DisplayCallback, ByVal opaque As IntPtr)
     End Sub
     <System.Runtime.InteropServices.DllImport("libvlc")> _
@@ -89,6 +92,8 @@ Public Class VLC
     ''' </summary>
     Private Function Format(ByRef opaque As IntPtr, ByVal chroma As IntPtr, ByRef width As Integer, ByRef height As Integer, ByVal pitches As IntPtr, ByVal lines As IntPtr) As Integer
         System.Runtime.InteropServices.Marshal.Copy(System.Text.Encoding.ASCII.GetBytes("RV32"), 0, chroma, 4)
+        ' The sizes handed in can carry the decoder's padding rows; the track's own size is asked for.
+        libvlc_video_get_size(player, 0, width, height)
         ancho = width
         alto = height
         System.Runtime.InteropServices.Marshal.WriteInt32(pitches, width * 4)
