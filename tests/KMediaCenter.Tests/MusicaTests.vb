@@ -114,5 +114,7 @@ Public Class MusicaTests
         Dim portadas As New Portadas(New List(Of String) From {tapa, Path.Combine(carpeta, "falta", "folder.jpg")})
         Assert.Equal(New Size(30, 20), portadas.GetPreview(0).Size)
         Assert.Equal(New Bitmap(iconos_musica).Size, portadas.GetPreview(1).Size)
+        ' An empty list still asks for its first row.
+        Assert.Equal(New Bitmap(iconos_musica).Size, New Portadas(New List(Of String)).GetPreview(0).Size)
     End Sub
 End Class
