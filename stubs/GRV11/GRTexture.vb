@@ -2,7 +2,6 @@
 ' bottom row uploaded first so that t = 0 is the picture's bottom edge.
 Public Class GRTexture
     Private Const GL_LIB As String = "libGL.so.1"
-    Private Const GL_TEXTURE_2D As Integer = &HDE1
     Private Const GL_RGBA As Integer = &H1908
     Private Const GL_BGRA As Integer = &H80E1
     Private Const GL_UNSIGNED_BYTE As Integer = &H1401
@@ -31,9 +30,9 @@ Public Class GRTexture
     Public Sub CreateTextureFromBitmap(ByVal gr As GR, ByVal image As Image, ByVal flag As Boolean)
         If id = 0 Then
             glGenTextures(1, id)
-            glBindTexture(GL_TEXTURE_2D, id)
-            glTexParameteri(GL_TEXTURE_2D, GL_TEXTURE_MIN_FILTER, GL_LINEAR)
-            glTexParameteri(GL_TEXTURE_2D, GL_TEXTURE_MAG_FILTER, GL_LINEAR)
+            glBindTexture(GR.GL_TEXTURE_2D, id)
+            glTexParameteri(GR.GL_TEXTURE_2D, GL_TEXTURE_MIN_FILTER, GL_LINEAR)
+            glTexParameteri(GR.GL_TEXTURE_2D, GL_TEXTURE_MAG_FILTER, GL_LINEAR)
         End If
         UpdateTextureWithBitmapData(gr, image)
     End Sub
@@ -53,8 +52,8 @@ Public Class GRTexture
                 Marshal.Copy(IntPtr.Add(datos.Scan0, (height - 1 - y) * datos.Stride), filas, y * datos.Stride, datos.Stride)
             Next
             copia.UnlockBits(datos)
-            glBindTexture(GL_TEXTURE_2D, id)
-            glTexImage2D(GL_TEXTURE_2D, 0, GL_RGBA, width, height, 0, GL_BGRA, GL_UNSIGNED_BYTE, filas)
+            glBindTexture(GR.GL_TEXTURE_2D, id)
+            glTexImage2D(GR.GL_TEXTURE_2D, 0, GL_RGBA, width, height, 0, GL_BGRA, GL_UNSIGNED_BYTE, filas)
         End Using
     End Sub
 
@@ -93,7 +92,7 @@ Public Class GRTexture
     End Sub
 
     Public Sub SetAsActiveTexture(ByVal gr As GR)
-        glBindTexture(GL_TEXTURE_2D, id)
+        glBindTexture(GR.GL_TEXTURE_2D, id)
     End Sub
 
     Public Sub DisposeOfTextureAndData(ByVal gr As GR)
