@@ -76,7 +76,7 @@ Public Class VLC
     Dim unlock_cb As UnlockCallback = AddressOf Unlock
     Dim display_cb As DisplayCallback = AddressOf Display
     Dim format_cb As FormatCallback = AddressOf Format
-    Dim cleanup_cb As CleanupCallback = AddressOf Cleanup
+    Dim cleanup_cb As CleanupCallback = AddressOf LiberarBuffer
 
     Sub New(ByVal consumidor As FrameConsumer)
         Me.consumidor = consumidor
@@ -102,7 +102,7 @@ Public Class VLC
         Return 1
     End Function
 
-    Private Sub Cleanup(ByVal opaque As IntPtr)
+    Private Sub LiberarBuffer(ByVal opaque As IntPtr)
         System.Runtime.InteropServices.Marshal.FreeHGlobal(buffer)
         buffer = IntPtr.Zero
     End Sub
