@@ -144,6 +144,14 @@ Public Class Form1
     End Function
 
     ''' <summary>
+    ''' Takes a row of filas; a row past its end (Pasamanos gives row 0 on an empty list) opens
+    ''' nothing, and the level is built again.
+    ''' </summary>
+    Private Function Elegir(ByVal filas As ICollection, ByVal accion As Action(Of Integer)) As Action(Of Integer)
+        Return Sub(fila) If fila < filas.Count Then accion(fila) Else Volver(niveles.Count)
+    End Function
+
+    ''' <summary>
     ''' The files of a folder in name order; with extensions, only those.
     ''' </summary>
     Private Function Archivos(ByVal carpeta As String, ByVal ParamArray extensiones() As String) As List(Of String)
@@ -171,7 +179,7 @@ Public Class Form1
                         primeras.Add(fotos(0))
                     End If
                 Next
-                Abrir(Function() Lista(_T("Fotos"), iconos_fotos, carpetas.ConvertAll(AddressOf Path.GetFileName), primeras), Sub(fila) AbrirPresentacion(carpetas(fila)))
+                Abrir(Function() Lista(_T("Fotos"), iconos_fotos, carpetas.ConvertAll(AddressOf Path.GetFileName), primeras), Elegir(carpetas, Sub(fila) AbrirPresentacion(carpetas(fila))))
             Case 2
                 AbrirVideos(_T("Videoclips"), iconos_videoclips, carpetas_videoclips)
             Case 3
@@ -182,28 +190,29 @@ Public Class Form1
     Private Sub AbrirMusica(ByVal fila As Integer)
         Select Case fila
             Case 0
-                Abrir(Function() Lista(_T("Artistas"), iconos_musica, biblioteca.Artists.ConvertAll(Function(artista) artista.Name)), Sub(elegido) AbrirAlbumes(biblioteca.Artists(elegido).Name, biblioteca.Artists(elegido).Albums))
+                Abrir(Function() Lista(_T("Artistas"), iconos_musica, biblioteca.Artists.ConvertAll(Function(artista) artista.Name)), Elegir(biblioteca.Artists, Sub(elegido) AbrirAlbumes(biblioteca.Artists(elegido).Name, biblioteca.Artists(elegido).Albums)))
             Case 1
                 AbrirAlbumes(_T("Albumes"), biblioteca.Albums)
             Case 2
                 AbrirTemas(_T("Temas"), biblioteca.Songs)
             Case 3
+                If biblioteca.Songs.Count = 0 Then Volver(niveles.Count) : Exit Sub
                 playlist.UsarEstosTemas(biblioteca.Songs.ConvertAll(Function(tema) tema.Path))
                 playlist.PonerAlAzar()
                 AbrirReproductor()
             Case 4
                 Dim listas As List(Of String) = Archivos(carpetas_musica, ".m3u", ".pls")
-                Abrir(Function() Lista(_T("Listas"), iconos_musica, listas.ConvertAll(AddressOf Path.GetFileNameWithoutExtension)), Sub(elegida) AbrirListaDeTemas(listas(elegida)))
+                Abrir(Function() Lista(_T("Listas"), iconos_musica, listas.ConvertAll(AddressOf Path.GetFileNameWithoutExtension)), Elegir(listas, Sub(elegida) AbrirListaDeTemas(listas(elegida))))
         End Select
     End Sub
 
     Private Sub AbrirAlbumes(ByVal titulo As String, ByVal albumes As List(Of Album))
         Abrir(Function() Lista(titulo, iconos_musica, albumes.ConvertAll(Function(album) album.Title), albumes.ConvertAll(Function(album) Path.Combine(album.album_path, "folder.jpg"))), _
-              Sub(elegido) AbrirTemas(albumes(elegido).Title, albumes(elegido).Songs))
+              Elegir(albumes, Sub(elegido) AbrirTemas(albumes(elegido).Title, albumes(elegido).Songs)))
     End Sub
 
     Private Sub AbrirTemas(ByVal titulo As String, ByVal temas As List(Of Song))
-        Abrir(Function() Lista(titulo, iconos_musica, temas.ConvertAll(Function(tema) tema.Title)), Sub(elegido) Reproducir(temas.ConvertAll(Function(tema) tema.Path), elegido))
+        Abrir(Function() Lista(titulo, iconos_musica, temas.ConvertAll(Function(tema) tema.Title)), Elegir(temas, Sub(elegido) Reproducir(temas.ConvertAll(Function(tema) tema.Path), elegido)))
     End Sub
 
     Private Sub AbrirListaDeTemas(ByVal archivo As String)

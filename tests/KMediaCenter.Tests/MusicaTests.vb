@@ -66,6 +66,31 @@ Public Class MusicaTests
     End Sub
 
     <Fact>
+    Sub EnUnaBibliotecaVaciaElegirNoAbreNadaYSeQuedaEnLaLista()
+        Dim programa As New Programa
+        Try
+            carpetas_musica = CarpetaNueva()
+            programa.Pulsar(Keys.Enter, True)
+            programa.Pulsar(Keys.Enter, True)
+            ' Artistas is empty: Enter builds it again.
+            programa.Pulsar(Keys.Enter, True)
+            Assert.IsType(Of Pasamanos)(programa.pantalla)
+            programa.Pulsar(Keys.Back, True)
+            For i As Integer = 1 To 3
+                programa.Pulsar(Keys.Down)
+            Next
+            ' Al azar with no songs stays in the music menu, one level above the carousel.
+            programa.Pulsar(Keys.Enter, True)
+            Assert.IsType(Of Pasamanos)(programa.pantalla)
+            Assert.Equal("", programa.playlist.Tema)
+            programa.Pulsar(Keys.Back, True)
+            Assert.IsType(Of Calesita)(programa.pantalla)
+        Finally
+            programa.Cerrar()
+        End Try
+    End Sub
+
+    <Fact>
     Sub ElOrdenSigueAlTerminarCadaTemaYSeCortaTrasElUltimo()
         Dim carpeta As String = CarpetaNueva()
         Dim temas As New List(Of String) From {Path.Combine(carpeta, "a.wav"), Path.Combine(carpeta, "b.wav")}
