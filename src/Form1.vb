@@ -14,6 +14,9 @@ Public Class Form1
     Private WithEvents reloj As New Timer
     Private cronometro As New Diagnostics.Stopwatch
     Private milisegundos As Long = 0
+    ' True while a key or a tick is handled: a message box's modal loop inside either fires the
+    ' timer again, and that tick would wait on the playlist that the first one holds.
+    Private ocupado As Boolean = False
 
     Friend pantalla As Pantalla
     Friend playlist As New Playlist
@@ -63,6 +66,8 @@ Public Class Form1
     ''' The screens step once for each millisecond gone, then draw once.
     ''' </summary>
     Private Sub reloj_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles reloj.Tick
+        If ocupado Then Exit Sub
+        ocupado = True
         While milisegundos < cronometro.ElapsedMilliseconds
             pantalla.Animar()
             milisegundos += 1
@@ -72,9 +77,11 @@ Public Class Form1
         pantalla.Pintar(gr, ClientSize.Width, ClientSize.Height)
         gr.SwapBuffers()
         If pantalla.FadeOutFinished Then Seguir()
+        ocupado = False
     End Sub
 
     Private Sub Form1_KeyDown(ByVal sender As Object, ByVal e As KeyEventArgs) Handles Me.KeyDown
+        ocupado = True
         Select Case e.KeyCode
             Case Keys.Up : pantalla.Entrada(kEntradas.kUp)
             Case Keys.Down : pantalla.Entrada(kEntradas.kDown)
@@ -87,6 +94,7 @@ Public Class Form1
             Case Keys.PageUp : pantalla.Entrada(kEntradas.kReverse)
             Case Keys.PageDown : pantalla.Entrada(kEntradas.kForward)
         End Select
+        ocupado = False
     End Sub
 
     Private Sub Form1_FormClosed(ByVal sender As Object, ByVal e As FormClosedEventArgs) Handles Me.FormClosed
