@@ -231,6 +231,7 @@ Public Class Form1
             lista_de_temas = New PlaylistFileM3U
         End If
         lista_de_temas.LoadFromFile(archivo)
+        If lista_de_temas.Temas.Count = 0 Then Volver(niveles.Count) : Exit Sub
         Reproducir(lista_de_temas.Temas, 0)
     End Sub
 

@@ -70,6 +70,7 @@ Public Class MusicaTests
         Dim programa As New Programa
         Try
             carpetas_musica = CarpetaNueva()
+            File.WriteAllText(Path.Combine(carpetas_musica, "vacia.m3u"), "")
             programa.Pulsar(Keys.Enter, True)
             programa.Pulsar(Keys.Enter, True)
             ' Artistas is empty: Enter builds it again.
@@ -83,6 +84,15 @@ Public Class MusicaTests
             programa.Pulsar(Keys.Enter, True)
             Assert.IsType(Of Pasamanos)(programa.pantalla)
             Assert.Equal("", programa.playlist.Tema)
+            ' So does a list file with no songs, in the Listas list.
+            For i As Integer = 1 To 4
+                programa.Pulsar(Keys.Down)
+            Next
+            programa.Pulsar(Keys.Enter, True)
+            programa.Pulsar(Keys.Enter, True)
+            Assert.IsType(Of Pasamanos)(programa.pantalla)
+            Assert.Equal("", programa.playlist.Tema)
+            programa.Pulsar(Keys.Back, True)
             programa.Pulsar(Keys.Back, True)
             Assert.IsType(Of Calesita)(programa.pantalla)
         Finally
