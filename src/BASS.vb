@@ -108,10 +108,9 @@ Public Class BASS
         ' The old stream is stopped and freed before its handle is overwritten, otherwise it would
         ' stay allocated and keep playing with no reference left.
         If handle <> 0 Then Me.Close()
-        ' The filename must contain a "."; otherwise LastIndexOf returns -1 and Substring throws.
-        ' ToLower makes "Song.WMA" select ".wma", and anything unlisted, such as ".mp3", goes to
-        ' the core decoder.
-        Dim ex As String = filename.Substring(filename.LastIndexOf(".")).ToLower()
+        ' ToLower makes "Song.WMA" select ".wma", and anything unlisted, such as ".mp3" or a name
+        ' with no extension, goes to the core decoder.
+        Dim ex As String = IO.Path.GetExtension(filename).ToLower()
         Select Case ex
             Case ".wma"
                 ' Offset 0 and length 0 open the whole file.
@@ -162,6 +161,7 @@ Public Class BASS
     ''' The offset is in bytes; for 16-bit stereo at 44100 Hz, one second is 176400 bytes.
     ''' </summary>
     Sub FastForward(ByVal bytes As Integer)
+        If freed Or handle = 0 Then Exit Sub
         BASS_ChannelSetPosition(handle, BASS_ChannelGetPosition(handle, BASS_POS_BYTE) + bytes, BASS_POS_BYTE)
     End Sub
 

@@ -18,20 +18,26 @@ Public Class Playlist
     End Sub
 
     Public Sub UsarEstosTemas(ByVal estos_temas As List(Of String))
+        sema.WaitOne()
         bass.Close()
+        cortamos = True
         temas.Clear()
         temas.AddRange(estos_temas)
         tema_actual = 0
         al_azar = False
+        sema.Release()
     End Sub
 
     Public Sub PonerTema(ByVal este_tema As Integer)
         sema.WaitOne()
-        al_azar = False
-        tema_actual = este_tema
-        bass.Play(temas(este_tema))
-        cortamos = False
-        sema.Release()
+        Try
+            al_azar = False
+            tema_actual = este_tema
+            bass.Play(temas(este_tema))
+            cortamos = False
+        Finally
+            sema.Release()
+        End Try
         System.Threading.Thread.Sleep(1)
     End Sub
 
@@ -52,6 +58,8 @@ Public Class Playlist
 
         ' Shuffle never repeats the current track unless there is only one.
         If al_azar Then
+            ' With no track, shuffle stops as the end of the list does in order mode.
+            If temas.Count = 0 Then bass.Close() : cortamos = True : Exit Sub
             este_tema_actual = tema_actual
             Do
                 tema_actual = rand.Next(temas.Count)

@@ -131,7 +131,7 @@ Public Class PlaylistFilePLS
             ' Only FileN lines are read, in file order regardless of N; titles and lengths are
             ' dropped.
             If line.StartsWith("File") Then
-                this_line = line.Split("=")
+                this_line = line.Split(New Char() {"="c}, 2)
                 file.Add(this_line(1).Trim())
             End If
         Next

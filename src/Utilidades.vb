@@ -29,12 +29,12 @@ Module Utilidades
 
     ''' <summary>
     ''' Strips the extension and a leading two-digit track number followed by a space or dash, then
-    ''' a leading "- ". "01 - Tema.mp3" and "07-Tema.mp3" both give "Tema". The name must contain a
-    ''' "."; LastIndexOf returns -1 otherwise and Substring throws.
+    ''' a leading "- ". "01 - Tema.mp3" and "07-Tema.mp3" both give "Tema". A name with no "."
+    ''' keeps all of it.
     ''' </summary>
     Public Function NombreDelTema(ByVal tema As String) As String
         NombreDelTema = My.Computer.FileSystem.GetName(tema)
-        NombreDelTema = NombreDelTema.Substring(0, NombreDelTema.LastIndexOf("."))
+        If NombreDelTema.Contains(".") Then NombreDelTema = NombreDelTema.Substring(0, NombreDelTema.LastIndexOf("."))
         If NombreDelTema.Length < 3 Then Return NombreDelTema
 
         If NombreDelTema.Substring(0, 1) >= "0" And _

@@ -106,6 +106,8 @@ Public Class MusicaTests
         Dim temas As New List(Of String) From {Path.Combine(carpeta, "a.wav"), Path.Combine(carpeta, "b.wav")}
         EscribirWav(temas(0), 300)
         EscribirWav(temas(1), 300, 22050)
+        Dim largo As String = Path.Combine(carpeta, "largo")
+        EscribirWav(largo, 2000)
         Dim lista As New Playlist
         Try
             lista.UsarEstosTemas(temas)
@@ -115,6 +117,18 @@ Public Class MusicaTests
             Assert.Equal(300, lista.Total)
             Assert.True(Esperar(Function() lista.Tema = "", 2000))
             Assert.Equal(1, lista.Total)
+            ' A new list stops the song and waits for one of its own to be chosen.
+            lista.PonerTema(0)
+            lista.UsarEstosTemas(New List(Of String) From {largo, largo})
+            Esperar(300)
+            Assert.Equal("", lista.Tema)
+            ' A choice past the list fails alone, and a name with no extension plays.
+            Assert.Throws(Of ArgumentOutOfRangeException)(Sub() lista.PonerTema(2))
+            lista.PonerTema(0)
+            Assert.Equal(largo, lista.Tema)
+            lista.UsarEstosTemas(New List(Of String))
+            lista.PonerAlAzar()
+            Assert.Equal("", lista.Tema)
         Finally
             lista.NosFuimos()
         End Try
@@ -132,13 +146,13 @@ Public Class MusicaTests
         Assert.Equal("#EXTM3U" & vbCrLf & vbCrLf & "#EXTINF:3,Uno" & vbCrLf & carpeta & "\Album\01 - Uno.wav" & vbCrLf & vbCrLf & "http://radio/2" & vbCrLf, File.ReadAllText(m3u))
 
         Dim pls As String = Path.Combine(carpeta, "lista.pls")
-        File.WriteAllText(pls, "[playlist]" & vbCrLf & "File2=/b.wav" & vbCrLf & "Title2=B" & vbCrLf & "File1=/a.wav" & vbCrLf)
+        File.WriteAllText(pls, "[playlist]" & vbCrLf & "File2=/b.wav" & vbCrLf & "Title2=B" & vbCrLf & "File1=/x=1/a.wav" & vbCrLf)
         Dim otra As New PlaylistFilePLS
         Assert.True(otra.LoadFromFile(pls))
-        Assert.Equal(New List(Of String) From {"/b.wav", "/a.wav"}, otra.Temas)
+        Assert.Equal(New List(Of String) From {"/b.wav", "/x=1/a.wav"}, otra.Temas)
         Assert.True(otra.SaveToFile(pls))
         Assert.True(otra.LoadFromFile(pls))
-        Assert.Equal(New List(Of String) From {"/b.wav", "/a.wav"}, otra.Temas)
+        Assert.Equal(New List(Of String) From {"/b.wav", "/x=1/a.wav"}, otra.Temas)
     End Sub
 
     <Fact>

@@ -15,6 +15,7 @@ Public Class ReglasTests
         Assert.Equal("Tema", NombreDelTema("07-Tema.wav"))
         Assert.Equal("1999", NombreDelTema("1999.mp3"))
         Assert.Equal("a.b", NombreDelTema("a.b.mp3"))
+        Assert.Equal("Sinpunto", NombreDelTema("Sinpunto"))
     End Sub
 
     <Fact>
