@@ -79,6 +79,9 @@ Public Class Calesita
 		gg.DrawString(texto, f, Brushes.White, CSng((bmp.Width - texto_size.ToSize.Width) / 2), CSng((bmp.Height - texto_size.ToSize.Height) / 2))
 		Dim t As New GRTexture
 		t.CreateTextureFromBitmap(gr, bmp, True)
+		gg.Dispose()
+		f.Dispose()
+		bmp.Dispose()
 		Return t
 	End Function
 

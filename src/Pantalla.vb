@@ -139,7 +139,7 @@ Public Class Pasamanos
     End Sub
 
     Public Overrides Sub Pintar(ByVal gr As GRV11.GR, ByVal gr_width As Integer, ByVal gr_height As Integer)
-        tc.Limpiar()
+        tc.Limpiar(gr)
 
         gr.glMatrixMode(gr.GL_PROJECTION)
         gr.glLoadIdentity()
@@ -298,6 +298,8 @@ Public Class Pasamanos
         g.DrawString(texto, font, Drawing.Brushes.White, CSng((bm.Width - s.ToSize.Width) / 2), CSng((bm.Height - s.ToSize.Height) / 2))
         Dim textura As New GRV11.GRTexture
         textura.CreateTextureFromBitmap(gr, bm, True)
+        g.Dispose()
+        bm.Dispose()
         Return textura
     End Function
 
@@ -317,7 +319,7 @@ Public Class Pasamanos
             flecha = New GRV11.GRTexture
             If Not flecha.LoadTextureFromFile(gr, "flecha.png", True) Then flecha.CreateCheckerboardTexture(gr, 256, 256)
         End If
-        If Not cargando Is Nothing Then
+        If Not cargando Is Nothing And textura_cargando Is Nothing Then
             textura_cargando = New GRV11.GRTexture
             textura_cargando.LoadTextureFromFile(gr, cargando, True)
         End If

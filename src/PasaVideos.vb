@@ -156,7 +156,7 @@ Public Class PasaVideos
             End If
         End If
 
-        tc.Limpiar()
+        tc.Limpiar(gr)
         gr.glMatrixMode(gr.GL_PROJECTION)
         gr.glLoadIdentity()
 
@@ -334,6 +334,8 @@ Public Class PasaVideos
 
         Resultado = New GRTexture
         Resultado.CreateTextureFromBitmap(gr, nBmp, True)
+        Grafico.Dispose()
+        nBmp.Dispose()
         Return Resultado
     End Function
 
@@ -448,6 +450,8 @@ Public Class PasaVideos
         End If
         Dim framegraphics As Graphics = Graphics.FromImage(frame_bmp)
         framegraphics.DrawImage(frame_bmp_temp, 0, frame_bmp.Height - height)
+        framegraphics.Dispose()
+        frame_bmp_temp.Dispose()
         ' The frame sits in the bottom-left corner of the bitmap, and frame_s and frame_t are the
         ' texture extents it covers. For example, 720 px wide in 1024 gives (720-1)/(1024-1) ≈
         ' 0.703.

@@ -26,7 +26,13 @@ Public Class Presentacion
     Private preloader_listo As Boolean
 
     Private Sub PreloaderProc()
-        Dim foto_bm As New System.Drawing.Bitmap(preloader_foto)
+        Dim foto_bm As System.Drawing.Bitmap
+        Try
+            foto_bm = New System.Drawing.Bitmap(preloader_foto)
+        Catch ex As Exception
+            ' A missing or unreadable photo is shown as a black one for its cycle.
+            foto_bm = New System.Drawing.Bitmap(1, 1)
+        End Try
 
         Dim gr_x, gr_y As Integer
 
@@ -47,6 +53,8 @@ Public Class Presentacion
                     New System.Drawing.RectangleF(0, 0, gr_x, gr_y), _
                         New System.Drawing.RectangleF(0, 0, foto_bm.Width, foto_bm.Height), _
                         Drawing.GraphicsUnit.Pixel)
+        g.Dispose()
+        foto_bm.Dispose()
 
         ' Set only after the bitmap is fully drawn; ObtenerFotoPrecargada waits on this flag.
         preloader_listo = True
@@ -74,6 +82,7 @@ Public Class Presentacion
         ' The texture is created here, on the thread that paints with gr; the worker only builds
         ' the Bitmap.
         r.CreateTextureFromBitmap(gr, preloader_textura, False)
+        preloader_textura.Dispose()
 
         Return r
     End Function
@@ -136,6 +145,7 @@ Public Class Presentacion
             cargar_foto = False
             ' The incoming texture becomes the outgoing one before the new incoming texture is
             ' fetched.
+            If Not (foto1 Is Nothing) Then foto1.DisposeOfTextureAndData(gr)
             foto1 = foto2
             If foto < fotos.Count Then
                 foto2 = ObtenerFotoPrecargada(gr)

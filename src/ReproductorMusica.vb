@@ -121,6 +121,7 @@ Public Class ReproductorMusica
                 ' cross-fade. The old texture is kept so it can fade out.
                 If tapa_actual <> tema_tapa Then
                     tapa_actual = tema_tapa
+                    If Not tapa_textura_anterior Is Nothing Then tapa_textura_anterior.DisposeOfTextureAndData(gr)
                     tapa_textura_anterior = tapa_textura
 
                     tapa_textura = New GRTexture
@@ -143,8 +144,11 @@ Public Class ReproductorMusica
                 tema_graphics.DrawString(album, New System.Drawing.Font("Trebuchet MS", 24, Drawing.FontStyle.Bold), Drawing.Brushes.White, 0, 48)
                 tema_graphics.DrawString(artista, New System.Drawing.Font("Trebuchet MS", 24, Drawing.FontStyle.Bold), Drawing.Brushes.White, 0, 88)
 
+                If Not tema_textura Is Nothing Then tema_textura.DisposeOfTextureAndData(gr)
                 tema_textura = New GRTexture
                 tema_textura.CreateTextureFromBitmap(gr, tema_bitmap, True)
+                tema_graphics.Dispose()
+                tema_bitmap.Dispose()
 
             End If
         Else

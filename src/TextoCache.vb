@@ -2,18 +2,20 @@ Imports GRV11
 
 ''' <summary>
 ''' Caches one text texture per string. The three lists are parallel and share indices. Limpiar
-''' drops entries not requested since the previous Limpiar and clears the marks on the rest.
+''' drops and frees entries not requested since the previous Limpiar and clears the marks on the
+''' rest.
 ''' </summary>
 Public Class TextoCache
     Private textos As New List(Of String)
     Private texturas As New List(Of GRTexture)
     Private usados As New List(Of Boolean)
 
-    Public Sub Limpiar()
+    Public Sub Limpiar(ByVal gr As GR)
         ' Walks backwards so RemoveAt does not shift indices not yet visited.
         For i As Integer = textos.Count - 1 To 0 Step -1
             If Not usados.Item(i) Then
                 usados.RemoveAt(i)
+                texturas.Item(i).DisposeOfTextureAndData(gr)
                 texturas.RemoveAt(i)
                 textos.RemoveAt(i)
             Else
@@ -42,6 +44,8 @@ Public Class TextoCache
 
         Dim txt As New GRTexture
         txt.CreateTextureFromBitmap(gr, tema_bitmap, True)
+        tema_graphics.Dispose()
+        tema_bitmap.Dispose()
 
         Return txt
     End Function

@@ -78,8 +78,10 @@ Module Utilidades
                             Drawing.GraphicsUnit.Pixel)
 
             txtr.CreateTextureFromBitmap(gr, bm_new, True)
+            g.Dispose()
+            bm_new.Dispose()
         End If
-
+        bm_base.Dispose()
 
         Return txtr
     End Function
@@ -89,7 +91,10 @@ Module Utilidades
         Dim txtr As New GRTexture
 
         ' Thumbnails are always 100x100, whatever the aspect ratio.
-        txtr.CreateTextureFromBitmap(gr, bm.GetThumbnailImage(100, 100, Nothing, Nothing), True)
+        Dim miniatura As System.Drawing.Image = bm.GetThumbnailImage(100, 100, Nothing, Nothing)
+        txtr.CreateTextureFromBitmap(gr, miniatura, True)
+        miniatura.Dispose()
+        bm.Dispose()
 
         Return txtr
     End Function

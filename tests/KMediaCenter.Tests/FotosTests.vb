@@ -4,6 +4,8 @@ Public Class FotosTests
         Dim fotos As String = CarpetaNueva()
         EscribirFoto(Path.Combine(fotos, "Casa", "a.jpg"), 800, 600)
         EscribirFoto(Path.Combine(fotos, "Viaje", "b.jpg"), 300, 500)
+        ' A file that is not a picture is Viaje's cover and its first photo.
+        File.WriteAllText(Path.Combine(fotos, "Viaje", "a.jpg"), "no es una foto")
         Directory.CreateDirectory(Path.Combine(fotos, "Notas"))
         File.WriteAllText(Path.Combine(fotos, "Notas", "nota.txt"), "")
         Dim programa As New Programa
