@@ -41,7 +41,7 @@ Public Class Presentacion
         ' Both sides double together, so the result is the smallest square power of two covering
         ' the photo, capped at 1024. For example, 300x200 gives 512x512 and 800x600 gives
         ' 1024x1024.
-        While (gr_x < foto_bm.Width Or gr_y < foto_bm.Height) And gr_x < 1024 And gr_y < 1024
+        While (gr_x < foto_bm.Width Or gr_y < foto_bm.Height) And gr_x < MAX_TEXTURE_SIZE And gr_y < MAX_TEXTURE_SIZE
             gr_x *= 2
             gr_y *= 2
         End While

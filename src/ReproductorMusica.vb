@@ -114,7 +114,7 @@ Public Class ReproductorMusica
 
                 If Not My.Computer.FileSystem.FileExists(tema_tapa) Then
                     ' Without folder.jpg, the generic music icon is the cover.
-                    tema_tapa = "musique.png"
+                    tema_tapa = iconos_musica
                 End If
 
                 ' Songs from the same folder keep the current cover without restarting the

@@ -10,7 +10,7 @@ Public Class TexturaCache
     Private texturas As New List(Of GRTexture)
     Private usados As New List(Of Boolean)
     Public PreviewProvider As PreviewProvider
-    Public DefaultTexture As String = "musique.png"
+    Public DefaultTexture As String = iconos_musica
 
     Private cargador_ready As Boolean
     Private cargador_index As Integer
