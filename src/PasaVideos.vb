@@ -279,10 +279,10 @@ Public Class PasaVideos
         ' 1/tan(22.5°), so it exactly fills the 45° vertical view. At 0 it sits 1.5 to the left, 4
         ' further back and turned 45°.
         x = -(1 - transicion) * 1.5
-        y = (-1)
-        z = (-(Math.Sqrt(2) + 1) - (1 - transicion) * 4)
+        y = -1
+        z = -(Math.Sqrt(2) + 1) - (1 - transicion) * 4
 
-        angulo = ((1 - transicion) * 45 / 180) * Math.PI
+        angulo = (1 - transicion) * 45 / 180 * Math.PI
         cos_a = Math.Cos(angulo)
         sin_a = Math.Sin(angulo)
 
@@ -296,7 +296,7 @@ Public Class PasaVideos
         gr.glColor4f(0, 0, 0, 1)
         gr.glTexCoord2f(frame_s, frame_t * 0.5)
         gr.glVertex3f(x + cos_a * aspect, y - 1, z - sin_a)
-        gr.glTexCoord2f(0, (frame_t * 0.5))
+        gr.glTexCoord2f(0, frame_t * 0.5)
         gr.glVertex3f(x - cos_a * aspect, y - 1, z + sin_a)
         gr.glEnd()
 

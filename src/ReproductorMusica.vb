@@ -183,10 +183,10 @@ Public Class ReproductorMusica
 
         gr.glColor4f(luz, luz, luz, 0)
 
-        gr.glTexCoord2f(1, 0.5 / 1)
+        gr.glTexCoord2f(1, 0.5)
         gr.glVertex3f(x + size / 2, y - size, 0)
 
-        gr.glTexCoord2f(0, 0.5 / 1)
+        gr.glTexCoord2f(0, 0.5)
         gr.glVertex3f(x - size / 2, y - size, 0)
 
         gr.glEnd()
