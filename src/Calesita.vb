@@ -115,10 +115,10 @@ Public Class Calesita
 		Dim delta_t = 1000 * Math.Abs(_vel)
 		' Projected angle after those ticks. The new acceleration brakes if this passes
 		' _nuevo_angulo and pushes on if it falls short.
-		Dim nuevo_angulo = _angulo + _vel * delta_t + 0.5 * _acc * delta_t ^ 2
-		If nuevo_angulo > _nuevo_angulo Then
+		Dim angulo_predicho = _angulo + _vel * delta_t + 0.5 * _acc * delta_t ^ 2
+		If angulo_predicho > _nuevo_angulo Then
 			_acc = -0.001
-		ElseIf nuevo_angulo < _nuevo_angulo Then
+		ElseIf angulo_predicho < _nuevo_angulo Then
 			_acc = 0.001
 		Else
 			_acc = 0.0

@@ -1,13 +1,13 @@
 Public Class MovimientoInercial
     Private delta_t As Double
     Private x As Double
-    Private dx As Double
+    Private x_final As Double
     Private v As Double = 0
     Private a As Double = 0
 
     Public Sub New(ByVal x_inicial As Double, ByVal delta_t As Double)
         Me.x = x_inicial
-        Me.dx = Me.x
+        Me.x_final = Me.x
         Me.delta_t = delta_t
     End Sub
 
@@ -19,9 +19,9 @@ Public Class MovimientoInercial
         ' Steps needed to brake to zero at rate delta_t: v=0.5 with delta_t=0.1 gives 5.
         Dim t As Double = 1 / Me.delta_t * Math.Abs(Me.v)
         Dim x_predicho As Double = Me.x + Me.v * t + 0.5 * Me.a * t ^ 2
-        If x_predicho > dx + delta_t Then
+        If x_predicho > x_final + delta_t Then
             a = a - delta_t
-        ElseIf x_predicho < dx - delta_t Then
+        ElseIf x_predicho < x_final - delta_t Then
             a = a + delta_t
         Else
             a = 0
@@ -39,10 +39,10 @@ Public Class MovimientoInercial
 
     Public Property PosicionFinal() As Double
         Get
-            Return Me.dx
+            Return Me.x_final
         End Get
         Set(ByVal value As Double)
-            Me.dx = value
+            Me.x_final = value
         End Set
     End Property
 End Class
